@@ -51,8 +51,11 @@ Public Class UPnPDevice
         _http = http
         _ssdp = ssdp
         Notify("ssdp:alive")
-        ThreadPool.QueueUserWorkItem(Sub(state) Serve(http))
-        ThreadPool.QueueUserWorkItem(Sub(state) Answer(ssdp))
+        Repeat(Sub()
+                   Dim client = http.AcceptTcpClient()
+                   ThreadPool.QueueUserWorkItem(Sub(state) Respond(client))
+               End Sub)
+        Repeat(Sub() Answer(ssdp))
     End Sub
 
     Public Sub StopDevice()
@@ -81,36 +84,32 @@ Public Class UPnPDevice
         Next
     End Sub
 
-    ' Answers M-SEARCH from this machine only, so that nothing is sent beyond its loopback.
-    Private Sub Answer(ByVal ssdp As UdpClient)
-        Dim sender As IPEndPoint = Nothing
-        Try
-            Do
-                Dim request = Encoding.ASCII.GetString(ssdp.Receive(sender))
-                Dim wanted = Regex.Match(request, "^ST:\s*(.*?)\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase).Groups(1).Value
-                If request.StartsWith("M-SEARCH") AndAlso IPAddress.IsLoopback(sender.Address) Then
-                    For Each target In Targets()
-                        If wanted = "ssdp:all" OrElse wanted = target Then
-                            Dim bytes = Message("HTTP/1.1 200 OK", "EXT:" & vbCrLf & "ST: " & target, target)
-                            ssdp.Send(bytes, bytes.Length, sender)
-                        End If
-                    Next
-                End If
-            Loop
-        Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
-            ' StopDevice closed the socket.
-        End Try
+    ' Runs a listener's work over and over on a pool thread, until StopDevice closes its socket.
+    Private Shared Sub Repeat(ByVal work As Action)
+        ThreadPool.QueueUserWorkItem(
+            Sub(state)
+                Try
+                    Do
+                        work()
+                    Loop
+                Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
+                End Try
+            End Sub)
     End Sub
 
-    Private Sub Serve(ByVal http As TcpListener)
-        Try
-            Do
-                Dim client = http.AcceptTcpClient()
-                ThreadPool.QueueUserWorkItem(Sub(state) Respond(client))
-            Loop
-        Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
-            ' StopDevice closed the listener.
-        End Try
+    ' Answers an M-SEARCH from this machine only, so that nothing is sent beyond its loopback.
+    Private Sub Answer(ByVal ssdp As UdpClient)
+        Dim sender As IPEndPoint = Nothing
+        Dim request = Encoding.ASCII.GetString(ssdp.Receive(sender))
+        Dim wanted = Regex.Match(request, "^ST:\s*(.*?)\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase).Groups(1).Value
+        If request.StartsWith("M-SEARCH") AndAlso IPAddress.IsLoopback(sender.Address) Then
+            For Each target In Targets()
+                If wanted = "ssdp:all" OrElse wanted = target Then
+                    Dim bytes = Message("HTTP/1.1 200 OK", "EXT:" & vbCrLf & "ST: " & target, target)
+                    ssdp.Send(bytes, bytes.Length, sender)
+                End If
+            Next
+        End If
     End Sub
 
     Private Sub Respond(ByVal client As TcpClient)

@@ -22,6 +22,16 @@ Public Class Form1Tests
         Return form
     End Function
 
+    ' Runs the check on a started Form1, then closes the window.
+    Private Shared Sub WhileStarted(ByVal check As Action(Of Form1))
+        Dim form = Started()
+        Try
+            check(form)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
     ' Sends an M-SEARCH for ssdp:all through the loopback interface; returns the LOCATION answered, or Nothing.
     Private Shared Function Search() As String
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
@@ -79,47 +89,41 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub StartAnnouncesDeviceAndItsDescription()
-        Dim form = Started()
-        Try
-            Assert.False(Button(form, "btnStart").Enabled)
-            Assert.True(Button(form, "btnStop").Enabled)
-            Dim description = Fetch(New Uri(Search()))
-            Assert.StartsWith("200 text/xml", description)
-            Assert.Contains("<friendlyName>New UPnP icon, please customize me!</friendlyName>", description)
-            Assert.Contains("<presentationURL>link/forward.html</presentationURL>", description)
-        Finally
-            form.Close()
-        End Try
+        WhileStarted(
+            Sub(form)
+                Assert.False(Button(form, "btnStart").Enabled)
+                Assert.True(Button(form, "btnStop").Enabled)
+                Dim description = Fetch(New Uri(Search()))
+                Assert.StartsWith("200 text/xml", description)
+                Assert.Contains("<friendlyName>New UPnP icon, please customize me!</friendlyName>", description)
+                Assert.Contains("<presentationURL>link/forward.html</presentationURL>", description)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub PresentationPageRedirectsToSite()
-        Dim form = Started()
-        Try
-            Dim location As New Uri(Search())
-            Dim presentation = Regex.Match(Fetch(location), "<presentationURL>(.*)</presentationURL>").Groups(1).Value
-            Dim page = Fetch(New Uri(location, presentation))
-            Assert.StartsWith("200 text/html" & vbLf, page)
-            Assert.Contains("<META HTTP-EQUIV=Refresh CONTENT=""0; URL=http://www.codeproject.com/"">", page)
-        Finally
-            form.Close()
-        End Try
+        WhileStarted(
+            Sub(form)
+                Dim location As New Uri(Search())
+                Dim presentation = Regex.Match(Fetch(location), "<presentationURL>(.*)</presentationURL>").Groups(1).Value
+                Dim page = Fetch(New Uri(location, presentation))
+                Assert.StartsWith("200 text/html" & vbLf, page)
+                Assert.Contains("<META HTTP-EQUIV=Refresh CONTENT=""0; URL=http://www.codeproject.com/"">", page)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub StopWithdrawsDeviceAndStartAnnouncesAgain()
-        Dim form = Started()
-        Try
-            Dim location As New Uri(Search())
-            Assert.Contains("NTS: ssdp:byebye", Heard(AddressOf Button(form, "btnStop").PerformClick))
-            Assert.True(Button(form, "btnStart").Enabled)
-            Assert.False(Button(form, "btnStop").Enabled)
-            Assert.Null(Search())
-            Assert.Throws(Of WebException)(Function() Fetch(location))
-            Assert.Contains("NTS: ssdp:alive", Heard(Sub() ClickStart(form)))
-        Finally
-            form.Close()
-        End Try
+        WhileStarted(
+            Sub(form)
+                Dim location As New Uri(Search())
+                Assert.Contains("NTS: ssdp:byebye", Heard(AddressOf Button(form, "btnStop").PerformClick))
+                Assert.True(Button(form, "btnStart").Enabled)
+                Assert.False(Button(form, "btnStop").Enabled)
+                Assert.Null(Search())
+                Assert.Throws(Of WebException)(Function() Fetch(location))
+                Assert.Contains("NTS: ssdp:alive", Heard(Sub() ClickStart(form)))
+            End Sub)
     End Sub
 
     <Fact>
